@@ -193,7 +193,7 @@ Public Class cKVTCPSession
     End Property
 
     Private Sub SaveConfig(ByVal szIP As String, ByVal iPort As Integer, ByVal iTimeOut As Integer)
-        Dim szConfigPath As String = m_szAppPath & "IpConfig.txt"
+        Dim szConfigPath As String = m_szAppPath & "IPConfig.txt"
         'Save the config
         cUtilities.DeleteFile(szConfigPath)
         RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "In SaveConfig: " & szConfigPath, False))
@@ -582,7 +582,7 @@ Public Class cKVTCPSession
                 RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Covers: " & objCheck.GuestCount, False))
 
                 For Each objDet As cKVTicket.cKVTicketDet In objKVTicket.Lines
-                    If objDet.LineType = cKVTicket.eTicketLine.eDetail Then
+                    If objDet.LineType = cKVTicket.cKVTicketDet.eNumKV2LineType.eLine Then
                         If objDet.Corrected Then
                             objINeedCancelQSR.Add(objDet)
                         Else
@@ -642,7 +642,7 @@ Public Class cKVTCPSession
 
     Private Sub InitItem(ByVal objKVTicket As cKVTicket, ByVal objDet As cKVTicket.cKVTicketDet, ByRef objItem As QsrPosi.ItemEx)
 
-        If objDet.QsrItemType = cKVTicket.eQSRItemType.eItem Then
+        If objDet.QsrItemType = cKVTicket.cKVTicketDet.eNumItemTypes.eNone Then
             If objDet.SoldAsCondiment Then
                 objItem.Type = ItemTypes.Condiment
             Else

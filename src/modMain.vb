@@ -20,7 +20,7 @@ Module modMain
 
         Dim cSend As New cSendMessage
         ' An existing window with this title means Main returns without starting another instance.
-        If cSend.WindowOpen(cSendMessage.eApplication.ValvoNia, FindWindowType.WindowTitle) = False Then
+        If cSend.WindowOpen(cSendMessage.eApplication.ValvoNia) = False Then
             'load valvonia
             Application.Run(New frmMain With {.WindowState = FormWindowState.Minimized})
         End If
