@@ -137,6 +137,7 @@ Public Class cKVTCPServer
 							m_arrSessions.Add(objSession.Key, objSession)
 						End If
 					End SyncLock
+					RaiseEvent OnConnect(Me, New TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, objSession.ClientIP, "Connect: " & objSession.ClientIP, False))
 					' Start it, so that it can do it's own thing.
 					Try
 						objSession.Start(m_szAppPath, m_objQSR)

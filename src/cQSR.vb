@@ -74,7 +74,7 @@ Public Class cQSR
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
             ' Unicode here means UTF-16 little-endian, two bytes per character. The name is not
             ' empty, so bytes(0) always exists.
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetTableCheckPrintedEx(bytes(0), iCheckNo)
                 If (objRet.m_iRetCode <> 0) Then
@@ -262,7 +262,7 @@ Public Class cQSR
     Public Function SetTableCheckPaidEx(ByVal tableName As String, ByVal iCheckNo As Integer) As cResult
         Dim objRet As New cResult
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetTableCheckPaidEx(bytes(0), iCheckNo)
                 If (objRet.m_iRetCode <> 0) Then
@@ -297,7 +297,7 @@ Public Class cQSR
     Public Function SetTableOpenedEx(ByVal tableName As String, ByVal iCovers As Integer) As cResult
         Dim objRet As New cResult
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetTableOpenedEx(bytes(0), iCovers)
                 If (objRet.m_iRetCode <> 0) Then
@@ -316,7 +316,7 @@ Public Class cQSR
     Public Function SetTableDirtiedEx(ByVal tableName As String) As cResult
         Dim objRet As New cResult
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetTableDirtiedEx(bytes(0))
                 If (objRet.m_iRetCode <> 0) Then
@@ -367,7 +367,7 @@ Public Class cQSR
     Public Function SetCheckCustomerName(ByVal iCheckNo As Integer, ByVal tableName As String) As cResult
         Dim objRet As New cResult
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetCheckCustomerName(iCheckNo, bytes(0))
                 If (objRet.m_iRetCode <> 0) Then
@@ -386,7 +386,7 @@ Public Class cQSR
     Public Function SetCheckDestinationEx(ByVal iCheckNo As Integer, ByVal iDestID As Integer, ByVal szdestName As String) As cResult
         Dim objRet As New cResult
         If (Not szdestName Is Nothing AndAlso szdestName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(szdestName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(szdestName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetCheckDestinationEx(iCheckNo, iDestID, bytes(0))
                 If (objRet.m_iRetCode <> 0) Then
@@ -405,7 +405,7 @@ Public Class cQSR
     Public Function SetCheckTableName(ByVal iCheckNo As Integer, ByVal tableName As String) As cResult
         Dim objRet As New cResult
         If (Not tableName Is Nothing AndAlso tableName.Length > 0) Then
-            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName)
+            Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(tableName & vbNullChar)
             Try
                 objRet.m_iRetCode = QsrPosi.SetCheckTableName(iCheckNo, bytes(0))
                 If (objRet.m_iRetCode <> 0) Then

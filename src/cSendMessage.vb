@@ -12,7 +12,7 @@ Public Class cSendMessage
         ValvoNia = 9
     End Enum
 
-    Declare Auto Function FindWindow Lib "user32" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Declare Auto Function FindWindow Lib "user32" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpClassName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
     ''' <summary>
     ''' lParam is passed ByRef, so the receiver gets the address of the structure, as WM_COPYDATA
     ''' expects.

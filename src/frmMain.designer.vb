@@ -83,6 +83,7 @@ Partial Class frmMain
         '
         'NotifyIcon1
         '
+        Me.NotifyIcon1.ContextMenuStrip = Me.ContextMenuStrip1
         Me.NotifyIcon1.Text = "KV Connect"
         Me.NotifyIcon1.Visible = True
         '
