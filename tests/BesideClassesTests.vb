@@ -161,10 +161,7 @@ Public Class BesideClassesTests
         Assert.True(objSend.WindowOpen(cSendMessage.eApplication.ValvoNia, 0))
         Dim objWindow As Process = Process.Start(New ProcessStartInfo("xmessage", "-title ""KV Connect"" open") With {.UseShellExecute = False})
         Try
-            Dim dtEnd As Date = Date.Now.AddSeconds(10)
-            Do Until objSend.WindowOpen(cSendMessage.eApplication.ValvoNia) OrElse Date.Now > dtEnd
-                Threading.Thread.Sleep(100)
-            Loop
+            Assert.True(StartTests.WaitFor(Function() objSend.WindowOpen(cSendMessage.eApplication.ValvoNia), 10))
             Dim objResult As cSendMessage.SENDMESSAGE_RESULT = objSend.SendMessage(cSendMessage.eApplication.ValvoNia, "REFRESHCONFIG")
             Assert.True(objResult.bCommOK)
             Assert.Equal(0, objResult.iResult)

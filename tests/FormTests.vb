@@ -69,6 +69,23 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub TrayMenuShowTogglesTheWindow()
+        Dim objForm As New frmMain
+        Try
+            Assert.Same(objForm.ContextMenuStrip1, objForm.NotifyIcon1.ContextMenuStrip)
+            objForm.ShowToolStripMenuItem.PerformClick()
+            Assert.True(objForm.Visible)
+            Assert.Equal("Hide", objForm.ShowToolStripMenuItem.Text)
+            Pump(Function() ListText(objForm).Contains("Out LoadThread"))
+            objForm.ShowToolStripMenuItem.PerformClick()
+            Assert.False(objForm.Visible)
+            Assert.Equal("Show", objForm.ShowToolStripMenuItem.Text)
+        Finally
+            CloseForm(objForm)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClearMessagesEmptiesTheServerLog()
         Dim objForm As frmMain = OpenForm()
         Try

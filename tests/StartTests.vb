@@ -16,7 +16,7 @@ Public Class StartTests
         Return Process.Start(objInfo)
     End Function
 
-    Private Shared Function WaitFor(ByVal fnDone As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean
+    Friend Shared Function WaitFor(ByVal fnDone As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean
         Dim dtEnd As Date = Date.Now.AddSeconds(iSeconds)
         Do Until fnDone() OrElse Date.Now > dtEnd
             Threading.Thread.Sleep(100)

@@ -28,6 +28,7 @@ Public Class TcpSessionTests
             m_iPort = iPort
             m_objQSR = objQSR
             AddHandler m_objTCPServer.Status, AddressOf OnStatus
+            AddHandler m_objTCPServer.OnConnect, AddressOf OnStatus
             AddHandler m_objTCPServer.OnDisconnect, AddressOf OnStatus
             Assert.True(m_objTCPServer.StartServer(iPort, cUtilities.CurrentDirectory(), m_objQSR))
         End Sub
@@ -73,6 +74,9 @@ Public Class TcpSessionTests
 
     Public Sub New(ByVal objServer As TillServer)
         m_objServer = objServer
+        ' The kitchen display is one per process, and other tests close it: each test's first
+        ' packet inits it again.
+        m_objServer.m_objQSR.IPAddress = String.Empty
     End Sub
 
     Private Shared Function Head(ByVal szSource As String, Optional ByVal szIP As String = "127.0.0.1", Optional ByVal szPort As String = "9100") As String
@@ -80,12 +84,7 @@ Public Class TcpSessionTests
     End Function
 
     Private Shared Function Record(ByVal szType As String, ByVal iCount As Integer, ParamArray arrPairs() As Object) As String
-        Dim arrFields(iCount - 1) As String
-        arrFields(0) = szType
-        For n As Integer = 0 To arrPairs.Length - 1 Step 2
-            arrFields(CInt(arrPairs(n))) = CStr(arrPairs(n + 1))
-        Next
-        Return String.Join(US, arrFields)
+        Return String.Join(US, TicketDecodingTests.Fields(szType, iCount, arrPairs))
     End Function
 
     <Fact>
@@ -172,8 +171,9 @@ Public Class TcpSessionTests
     End Sub
 
     <Fact>
-    Public Sub DisconnectEndsTheSession()
+    Public Sub ConnectAndDisconnectAreReported()
         Assert.Equal({"0" & US, Nothing}, m_objServer.Send(Head("03") & STX, "DISCONNECT"))
+        Assert.StartsWith("Connect: 127.0.0.1", m_objServer.Messages)
         Assert.Contains("Disconnect: 127.0.0.1", m_objServer.Messages)
     End Sub
 

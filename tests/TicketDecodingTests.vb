@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class TicketDecodingTests
 
-    Private Shared Function Fields(ByVal szType As String, ByVal iCount As Integer, ParamArray arrPairs() As Object) As String()
+    Friend Shared Function Fields(ByVal szType As String, ByVal iCount As Integer, ParamArray arrPairs() As Object) As String()
         Dim arrFields(iCount - 1) As String
         arrFields(0) = szType
         For n As Integer = 0 To arrPairs.Length - 1 Step 2
