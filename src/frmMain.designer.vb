@@ -149,7 +149,7 @@ Partial Class frmMain
         Me.Name = "frmMain"
         Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
-        Me.Text = "KV Connect v2"
+        Me.Text = "KV Connect"
         Me.WindowState = System.Windows.Forms.FormWindowState.Minimized
         Me.ContextMenuStrip1.ResumeLayout(False)
         Me.TabPage1.ResumeLayout(False)

@@ -26,6 +26,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartListensOnPort14000AndInitsFromIPConfig()
+        Assert.True(WaitFor(Function() Not New cSendMessage().WindowOpen(cSendMessage.eApplication.ValvoNia), 10))
         File.WriteAllLines(m_szDir & "IPConfig.txt", {"IP=127.0.0.1", "PORT=9100", "TIMEOUT=5"})
         Dim iLogLength As Integer = LogText.Length
         Dim objProgram As Process = StartProgram()
@@ -44,18 +45,26 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub SecondStartEndsWhileAKVConnectWindowIsOpen()
-        Dim objWindow As Process = Process.Start(New ProcessStartInfo("xmessage", "-title ""KV Connect"" open") With {.UseShellExecute = False})
+    Public Sub SecondStartEndsWhileTheFirstRuns()
+        Assert.True(WaitFor(Function() Not New cSendMessage().WindowOpen(cSendMessage.eApplication.ValvoNia), 10))
+        Dim iLogLength As Integer = LogText.Length
+        Dim objFirst As Process = StartProgram()
         Try
-            Assert.True(WaitFor(Function() New cSendMessage().WindowOpen(cSendMessage.eApplication.ValvoNia), 10))
-            Dim objProgram As Process = StartProgram()
-            Dim bEnded As Boolean = objProgram.WaitForExit(20000)
-            If Not bEnded Then objProgram.Kill()
+            Assert.True(WaitFor(Function() LogText.Substring(iLogLength).Contains("Server Started On Port: 14000") AndAlso New cSendMessage().WindowOpen(cSendMessage.eApplication.ValvoNia), 30))
+            Dim objSecond As Process = StartProgram()
+            Dim bEnded As Boolean = objSecond.WaitForExit(20000)
+            If Not bEnded Then objSecond.Kill()
             Assert.True(bEnded)
+            Assert.Equal(0, objSecond.ExitCode)
+            Assert.False(objFirst.HasExited)
+            Using objClient As New TcpClient("127.0.0.1", 14000)
+                Dim arrBytes() As Byte = Encoding.ASCII.GetBytes(String.Join(Chr(31), {"03", "127.0.0.1", "1", "9100", "5", ""}) & Chr(2) & vbLf)
+                objClient.GetStream.Write(arrBytes, 0, arrBytes.Length)
+                Assert.Equal("0" & Chr(31), New StreamReader(objClient.GetStream).ReadLine)
+            End Using
         Finally
-            objWindow.Kill()
-            objWindow.WaitForExit()
-            WaitFor(Function() Not New cSendMessage().WindowOpen(cSendMessage.eApplication.ValvoNia), 10)
+            objFirst.Kill()
+            objFirst.WaitForExit()
         End Try
     End Sub
 
