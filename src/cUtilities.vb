@@ -52,9 +52,17 @@ Namespace Global.SharedComponents
             Return StringToDouble(szValue) <> 0
         End Function
 
+        ''' <summary>
+        ''' The path with "\" turned into this system's separator, where System.IO does not map it;
+        ''' the same path on Windows.
+        ''' </summary>
+        Private Shared Function LocalPath(ByVal szPath As String) As String
+            Return szPath?.Replace("\"c, Path.DirectorySeparatorChar)
+        End Function
+
         Public Shared Function FileExists(ByVal szFile As String) As Boolean
             Try
-                Return File.Exists(szFile)
+                Return File.Exists(LocalPath(szFile))
             Catch ex As Exception
                 Return False
             End Try
@@ -70,7 +78,7 @@ Namespace Global.SharedComponents
 
         Public Shared Function CreateFolder(ByVal szFolder As String) As Boolean
             Try
-                Directory.CreateDirectory(szFolder)
+                Directory.CreateDirectory(LocalPath(szFolder))
                 Return True
             Catch ex As Exception
                 Return False
@@ -79,7 +87,7 @@ Namespace Global.SharedComponents
 
         Public Shared Function DeleteFile(ByVal szFile As String) As Boolean
             Try
-                If File.Exists(szFile) Then File.Delete(szFile)
+                If File.Exists(LocalPath(szFile)) Then File.Delete(LocalPath(szFile))
                 Return True
             Catch ex As Exception
                 Return False

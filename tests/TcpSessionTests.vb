@@ -79,8 +79,8 @@ Public Class TcpSessionTests
         m_objServer.m_objQSR.IPAddress = String.Empty
     End Sub
 
-    Private Shared Function Head(ByVal szSource As String, Optional ByVal szIP As String = "127.0.0.1", Optional ByVal szPort As String = "9100") As String
-        Return String.Join(US, {szSource, szIP, "1", szPort, "5", ""})
+    Private Shared Function Head(ByVal szSource As String, Optional ByVal szIP As String = "127.0.0.1", Optional ByVal szPort As String = "9100", Optional ByVal szServer As String = "") As String
+        Return String.Join(US, {szSource, szIP, "1", szPort, "5", szServer})
     End Function
 
     Private Shared Function Record(ByVal szType As String, ByVal iCount As Integer, ParamArray arrPairs() As Object) As String
@@ -106,6 +106,13 @@ Public Class TcpSessionTests
         ' The same header again leaves the network as it is.
         m_objServer.Send(Head("03", "127.0.0.1", "9102") & STX)
         Assert.DoesNotContain("InitNetwork", m_objServer.Messages)
+
+        ' A new QSR server address is written into QsrSock.xml; "0.0.0.0" deletes the file.
+        Dim szXML As String = Path.Combine("C:", "Documents and Settings", "All Users", "Application Data", "QSR Automations", "ConnectSmart", "QsrSock", "Data", "QsrSock.xml")
+        m_objServer.Send(Head("03", "127.0.0.1", "9102", "127.0.0.5") & STX)
+        Assert.Contains("<Server Port=""0x8000"" Secure=""false"">127.0.0.5</Server>", File.ReadAllText(szXML, Encoding.Unicode))
+        m_objServer.Send(Head("03", "127.0.0.1", "9102", "0.0.0.0") & STX)
+        Assert.False(File.Exists(szXML))
     End Sub
 
     <Fact>
