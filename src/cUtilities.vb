@@ -87,7 +87,8 @@ Namespace Global.SharedComponents
 
         Public Shared Function DeleteFile(ByVal szFile As String) As Boolean
             Try
-                If File.Exists(LocalPath(szFile)) Then File.Delete(LocalPath(szFile))
+                Dim szLocal As String = LocalPath(szFile)
+                If File.Exists(szLocal) Then File.Delete(szLocal)
                 Return True
             Catch ex As Exception
                 Return False

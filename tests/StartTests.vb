@@ -58,7 +58,7 @@ Public Class StartTests
             Assert.Equal(0, objSecond.ExitCode)
             Assert.False(objFirst.HasExited)
             Using objClient As New TcpClient("127.0.0.1", 14000)
-                Dim arrBytes() As Byte = Encoding.ASCII.GetBytes(String.Join(Chr(31), {"03", "127.0.0.1", "1", "9100", "5", ""}) & Chr(2) & vbLf)
+                Dim arrBytes() As Byte = Encoding.ASCII.GetBytes(TcpSessionTests.Head("03") & Chr(2) & vbLf)
                 objClient.GetStream.Write(arrBytes, 0, arrBytes.Length)
                 Assert.Equal("0" & Chr(31), New StreamReader(objClient.GetStream).ReadLine)
             End Using

@@ -79,7 +79,7 @@ Public Class TcpSessionTests
         m_objServer.m_objQSR.IPAddress = String.Empty
     End Sub
 
-    Private Shared Function Head(ByVal szSource As String, Optional ByVal szIP As String = "127.0.0.1", Optional ByVal szPort As String = "9100", Optional ByVal szServer As String = "") As String
+    Friend Shared Function Head(ByVal szSource As String, Optional ByVal szIP As String = "127.0.0.1", Optional ByVal szPort As String = "9100", Optional ByVal szServer As String = "") As String
         Return String.Join(US, {szSource, szIP, "1", szPort, "5", szServer})
     End Function
 
