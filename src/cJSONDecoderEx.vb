@@ -199,6 +199,8 @@ Public Class cJSONDecoderEx
         Dim iLastDotPos As Integer
 
 
+        Dim arrArrayOpens As New Stack(Of Boolean)
+
         m_iMaxRecPos = 0
         '==================
         'The value of the object is copied first,then the object fields are processed
@@ -216,9 +218,15 @@ Public Class cJSONDecoderEx
             ' We have reached the end of the object
             ' So take the object name down to the last DOT
 
-            If c = "]" Then
-                ' A ']' drops the last path segment, so "a.b.c" becomes "a.b". A path with no dot
-                ' becomes empty.
+            ' Each '[' notes whether it opens an array of objects ("[{"), the only kind of array
+            ' that a key adds to the path.
+            If c = "[" Then
+                arrArrayOpens.Push(iPos + 1 < m_szJSONString.Length AndAlso m_szJSONString.Chars(iPos + 1) = "{")
+            End If
+
+            If c = "]" AndAlso arrArrayOpens.Count > 0 AndAlso arrArrayOpens.Pop() Then
+                ' A ']' that closes an array of objects drops the last path segment, so "a.b.c"
+                ' becomes "a.b". A path with no dot becomes empty.
                 iLastDotPos = -1
                 For iLen2 As Integer = szObjectName.Length - 2 To 0 Step -1
                     If szObjectName.Chars(iLen2) = "." Then
@@ -429,9 +437,10 @@ Public Class cJSONDecoderEx
 
                     iEndPos = -1
                     Dim bDollarFound As Boolean
+                    Dim bEscaped As Boolean = False
                     ' For a string value, terminators are ignored until the closing quote, so
-                    ' commas and braces inside the text are kept. An unquoted value ends at the
-                    ' first ',' or '}'.
+                    ' commas and braces inside the text are kept; a quote escaped with '\' does
+                    ' not close it. An unquoted value ends at the first ',' or '}'.
                     If cc = Chr(34) Then
                         bDollarFound = False
                     Else
@@ -440,9 +449,10 @@ Public Class cJSONDecoderEx
 
                     For iLen = iStartPos To m_szJSONString.Length
                         ' Detect an open string and ignore , inside value
-                        If m_szJSONString.Chars(iLen) = Chr(34) Then
+                        If m_szJSONString.Chars(iLen) = Chr(34) AndAlso Not bEscaped Then
                             bDollarFound = True
                         End If
+                        bEscaped = (m_szJSONString.Chars(iLen) = "\" AndAlso Not bEscaped)
                         If m_szJSONString.Chars(iLen) = "," Then
                             If bDollarFound = True Then
                                 iEndPos = iLen
@@ -541,7 +551,8 @@ Public Class cJSONDecoderEx
 
         ''' <summary>
         ''' A repeated path gets numbered: the earlier plain entry becomes path.1 and the new one
-        ''' path.2. At the top level the path is empty, so these become ".1" and ".2".
+        ''' path.2, a third path.3 and so on. At the top level the path is empty, so these become ".1",
+        ''' ".2" and ".3".
         ''' </summary>
         Public Sub AddObjectString(ByVal szVal As String)
 
@@ -573,6 +584,8 @@ Public Class cJSONDecoderEx
                         Exit For
                     End If
                 Next
+                ' The third and later entries of a path are numbered too.
+                If objCount.m_iCount > 2 Then szVal = szVal & "." & objCount.m_iCount
             End If
 
             ' Add into the array

@@ -133,6 +133,13 @@ Public Class BesideClassesTests
         Assert.Equal(1.5, objJSON.GetDouble("price", "order.items.1"))
         Assert.Equal(12, objJSON.GetLong("id", "order"))
         Assert.Equal("", objJSON.GetString("code", "order"))
+
+        ' An escaped quote inside a text, an array of plain values inside an object, a path three times.
+        objJSON = New cJSONDecoderEx("{""note"":""say \""hi\"", then {go}"",""o"":{""tags"":[1,2],""x"":5},""a"":1,""a"":2,""a"":3}")
+        Assert.True(objJSON.Decode())
+        Assert.Equal("say \""hi\"", then {go}", objJSON.GetString("note"))
+        Assert.Equal(5, objJSON.GetLong("x", "o"))
+        Assert.Equal(3, objJSON.GetLong("a", ".3"))
     End Sub
 
     <Fact>
