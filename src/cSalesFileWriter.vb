@@ -94,7 +94,8 @@ Public Class cSalesFileWriter
     End Sub
 
     ''' <summary>
-    ''' Returns False and records nothing when the line is Nothing or no file is open.
+    ''' Returns False and records nothing when the line is Nothing, no file is open or the write
+    ''' fails.
     ''' </summary>
     Public Function WriteLine(ByVal szLine As String) As Boolean
 
@@ -116,7 +117,7 @@ Public Class cSalesFileWriter
                 bReturn = True
 
             Catch ex As Exception
-
+                cLog.Log(m_szAppPath, cLog.eLogType.eValvoNia, "Failed To Write File: " & m_szFileNameNoExt & " " & ex.Message)
             End Try
 
             ' The count is checked after the write, so each journal file holds at most 501 lines
@@ -140,7 +141,8 @@ Public Class cSalesFileWriter
                 arrToAdd = ascii.GetBytes(szLine)
             End If
 
-            Me.AddToArray(arrToAdd, m_arrBytes)
+            ' Only a line that reached the file goes into the byte copy.
+            If bReturn Then Me.AddToArray(arrToAdd, m_arrBytes)
 
             '==========
 
@@ -265,7 +267,7 @@ Public Class cSalesFileWriter
     ''' <summary>
     ''' Returns True when the rename succeeded, or when nothing was written and the empty temp file
     ''' was deleted; in that case FileNameUsed stays empty. Returns False when no file was open or
-    ''' the rename failed.
+    ''' the rename failed; a failed rename keeps the temp file with its lines.
     ''' </summary>
     Public Function CloseFile() As Boolean
         Dim bReturn As Boolean = False
@@ -289,7 +291,7 @@ Public Class cSalesFileWriter
 
         m_iLinesWritten = 0
 
-        cUtilities.DeleteFile(m_szFileNameNoExt & "." & m_szTempFileExt)
+        If bReturn Then cUtilities.DeleteFile(m_szFileNameNoExt & "." & m_szTempFileExt)
 
         Return bReturn
     End Function

@@ -83,6 +83,14 @@ Public Class BesideClassesTests
         Assert.Equal({Path.ChangeExtension(arrTemp(0), "txt")}, Directory.GetFiles(Path.Combine(szFolder, "SalesDataToSend")))
         Assert.Equal({"a", "b"}, File.ReadAllLines(objWriter.FileNameUsed))
         Assert.False(objWriter.CloseFile())
+
+        ' A rename that fails keeps the temp file and its lines.
+        Assert.True(objWriter.OpenFile())
+        Assert.True(objWriter.WriteLine("kept"))
+        Dim szTemp As String = Directory.GetFiles(Path.Combine(szFolder, "SalesDataToSend"), "*.{d}").Single
+        Directory.CreateDirectory(Path.ChangeExtension(szTemp, "txt"))
+        Assert.False(objWriter.CloseFile())
+        Assert.Equal({"kept"}, File.ReadAllLines(szTemp))
     End Sub
 
     <Fact>
