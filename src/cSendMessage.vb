@@ -100,8 +100,9 @@ Public Class cSendMessage
 
         End Select
 
-        ' Passing Nothing as the class matches a window of any class with this exact title.
-        Dim hwnd As System.IntPtr = FindWindow(Nothing, WindowTitle)
+        ' Passing Nothing as the class matches a window of any class with this exact title. An
+        ' application with no title here is not looked up, so no untitled window answers for it.
+        Dim hwnd As System.IntPtr = If(WindowTitle.Length > 0, FindWindow(Nothing, WindowTitle), IntPtr.Zero)
         Dim SendMessageResult As New SENDMESSAGE_RESULT
         SendMessageResult.bCommOK = False
         SendMessageResult.iResult = 0
@@ -138,7 +139,7 @@ Public Class cSendMessage
 
     ''' <summary>
     ''' The window title is checked first, and processes are counted only when no window has that
-    ''' title.
+    ''' title. An application with no title and process name here counts no process.
     ''' </summary>
     Public Function WindowOpen(ByVal Application As eApplication, ByVal iInstanceCount As Integer) As Boolean
         Dim WindowTitle As String = ""
@@ -168,7 +169,7 @@ Public Class cSendMessage
 
         End Select
 
-        Dim hwnd As System.IntPtr = FindWindow(Nothing, WindowTitle)
+        Dim hwnd As System.IntPtr = If(WindowTitle.Length > 0, FindWindow(Nothing, WindowTitle), IntPtr.Zero)
         If (hwnd.ToInt32 > 0) Then
             bWindowOpen = True
 
@@ -185,7 +186,7 @@ Public Class cSendMessage
                 Catch ex As Exception
                     ProcessN = String.Empty
                 End Try
-                If ProcessN IsNot Nothing AndAlso ProcessN.Length > 0 Then
+                If ProcessN IsNot Nothing AndAlso ProcessN.Length > 0 AndAlso ProcessName.Length > 0 Then
                     ' This is a substring match on the lowercased name, so "poslink" also counts
                     ' "poslinkkv" processes.
                     If ProcessN.ToLower.Contains(ProcessName) Then
@@ -219,7 +220,7 @@ Public Class cSendMessage
                 WindowTitle = "KV Connect"
         End Select
 
-        Dim hwnd As System.IntPtr = FindWindow(Nothing, WindowTitle)
+        Dim hwnd As System.IntPtr = If(WindowTitle.Length > 0, FindWindow(Nothing, WindowTitle), IntPtr.Zero)
         Dim bWindowOpen As Boolean
         If (hwnd.ToInt32 > 0) Then
             bWindowOpen = True

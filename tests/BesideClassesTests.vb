@@ -187,6 +187,14 @@ Public Class BesideClassesTests
             objWindow.Kill()
             objWindow.WaitForExit()
         End Try
+
+        ' An application with no title here is found neither by an untitled window nor by any process.
+        Using objUntitled As New Form
+            objUntitled.Show()
+            Assert.False(objSend.WindowOpen(cSendMessage.eApplication.EposConfig))
+            Assert.False(objSend.WindowOpen(cSendMessage.eApplication.EposConfig, 1))
+            Assert.False(objSend.RefreshConfig(cSendMessage.eApplication.EposConfig))
+        End Using
     End Sub
 
     <Fact>
