@@ -75,10 +75,12 @@ Public Class cKVTCPServer
 		m_iPort = iPort
 		m_objQSR = objQSR
 		m_szAppPath = szAppPath
-		If m_Listener Is Nothing Then
+		StopServer() ' Just to make sure it's all stopped.
+		' The old accept loop ends before the server runs again, and a new port gets a new listener.
+		If Not m_ListenThread Is Nothing Then m_ListenThread.Join()
+		If m_Listener Is Nothing OrElse CType(m_Listener.LocalEndpoint, IPEndPoint).Port <> m_iPort Then
 			m_Listener = New TcpListener(IPAddress.Any, m_iPort)
 		End If
-		StopServer() ' Just to make sure it's all stopped.
 		Dim iThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		Try
 			m_Listener.Start()

@@ -172,6 +172,20 @@ Public Class TcpSessionTests
     End Sub
 
     <Fact>
+    Public Sub RestartOnAnotherPortListensOnlyThere()
+        Dim objTCPServer As New cKVTCPServer
+        Try
+            Assert.True(objTCPServer.StartServer(14103, cUtilities.CurrentDirectory(), New cQSR))
+            Assert.True(objTCPServer.StartServer(14104, cUtilities.CurrentDirectory(), New cQSR))
+            Using objClient As New TcpClient("127.0.0.1", 14104)
+            End Using
+            Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", 14103))
+        Finally
+            objTCPServer.StopServer()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BadPacketsAreAnsweredWithAnError()
         Assert.Equal({"1" & US & "Invalid Packet Length"}, m_objServer.Send(Head("01")))
         Assert.Equal({"1" & US & "Unknown Error"}, m_objServer.Send(Head("09") & STX))
