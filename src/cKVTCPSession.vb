@@ -407,6 +407,7 @@ Public Class cKVTCPSession
     Private Function HandleStatus(ByVal arrPackets As ArrayList) As cQSR.cResult
 
         Dim objRes As cQSR.cResult = Nothing
+        Dim objErr As cQSR.cResult = Nothing
         If Not arrPackets Is Nothing Then
             For Each szPacket As String In arrPackets
                 If Not szPacket Is Nothing AndAlso szPacket.Length > 0 AndAlso szPacket <> "02" Then
@@ -466,6 +467,7 @@ Public Class cKVTCPSession
                             RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Start QSR.SetTableCheckPaidEx", False))
                             objRes = m_objQSR.SetTableCheckPaidEx(szField2, iCheckNo)
                             HandleQSRResut(objRes, "SetTableCheckPaidEx")
+                            If objRes.m_bError Then objErr = objRes
                             RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Start QSR.SetTableDirtiedEx", False))
                             objRes = m_objQSR.SetTableDirtiedEx(szField2)
                             HandleQSRResut(objRes, "SetTableDirtiedEx")
@@ -509,11 +511,14 @@ Public Class cKVTCPSession
                             HandleQSRResut(objRes, "SetCheckTableName")
 
                     End Select
+                    If Not objRes Is Nothing AndAlso objRes.m_bError Then objErr = objRes
 
                 End If 'If Not szPacket is nothing
             Next
         End If
 
+        ' A failed call is the answer even when a later call succeeds.
+        If Not objErr Is Nothing Then objRes = objErr
         Return objRes
 
     End Function
@@ -569,6 +574,7 @@ Public Class cKVTCPSession
                 Dim objItem As QsrPosi.ItemEx
                 Dim objINeedSendQSR As New ArrayList
                 Dim objINeedCancelQSR As New ArrayList
+                Dim objErr As cQSR.cResult = Nothing
 
                 RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "CheckNumber: " & objCheck.CheckNumber, False))
                 RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Terminal: " & objCheck.Terminal, False))
@@ -611,6 +617,7 @@ Public Class cKVTCPSession
                             RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Start QSR.NewItemEx", False))
                             objRes = m_objQSR.NewItemEx(objCheck, objItem)
                             HandleQSRResut(objRes, "NewItemEx")
+                            If objRes.m_bError Then objErr = objRes
                         Next
 
                         RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Start QSR.TotalCourse", False))
@@ -618,6 +625,7 @@ Public Class cKVTCPSession
                         HandleQSRResut(objRes, "TotalCourse")
 
                     End If
+                    If objRes.m_bError Then objErr = objRes
                 End If
 
                 If objINeedCancelQSR.Count > 0 Then
@@ -628,9 +636,13 @@ Public Class cKVTCPSession
                         RaiseEvent Status(Me, New cKVTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Start QSR.CancelItem", False))
                         objRes = m_objQSR.CancelItem(objDet.QsrCheckNo, objDet.QsrCourseNo, objItem)
                         HandleQSRResut(objRes, "CancelItem")
+                        If objRes.m_bError Then objErr = objRes
                     Next
 
                 End If
+
+                ' A failed call is the answer even when a later call succeeds.
+                If Not objErr Is Nothing Then objRes = objErr
 
             End If
 

@@ -5,7 +5,8 @@
  *
  * It keeps one state: InitializeNetwork with a non-empty address initialises (an empty one gives
  * QSRPOSI_STATUS_INVALIDARGS), CloseNetwork ends it, and any other call while not initialised
- * gives QSRPOSI_STATUS_UNINITIALIZED. Each call prints one line on standard output with its
+ * gives QSRPOSI_STATUS_UNINITIALIZED; NewItemEx refuses an item of no quantity with
+ * QSRPOSI_STATUS_INVALIDARGS. Each call prints one line on standard output with its
  * arguments, so that a run shows what reached the kitchen.
  */
 #include <stdint.h>
@@ -111,6 +112,11 @@ int32_t NewItemEx(int32_t iCheck, int32_t iCourse, ItemEx *p)
     printf("QSR NewItemEx check=%d course=%d type=%d item=%d parent=%d id=%d department=%d category=%d seat=%d qty=%d price=%.2f priority=%d cooktime=%d description=%s",
            iCheck, iCourse, p->Type, p->ItemNumber, p->ParentItemNumber, p->ItemId, p->Department, p->Category,
            p->Seat, p->Quantity, p->UnitPrice, p->PriorityValue, p->IdealCookTimes[0], Utf8(p->Description, 51, 0));
+    if (m_bInitialised && p->Quantity < 1) {
+        printf(" -> %d\n", QSRPOSI_STATUS_INVALIDARGS);
+        fflush(stdout);
+        return QSRPOSI_STATUS_INVALIDARGS;
+    }
     return Result();
 }
 

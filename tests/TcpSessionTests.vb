@@ -149,6 +149,11 @@ Public Class TcpSessionTests
         Assert.Equal({"0" & US}, m_objServer.Send(Head("01") & STX & Record("D", 42, 4, "1", 10, "1", 12, "1", 35, "4", 37, "1001", 38, "2")))
         Assert.DoesNotContain("NewCourseEx", m_objServer.Messages)
         Assert.Contains("End QSR.CancelItem Result: 0", m_objServer.Messages)
+
+        ' An item that the display refuses is answered as an error, though the total after it succeeds.
+        Assert.Equal({"1" & US & "QSR INVALIDARGS"}, m_objServer.Send(Head("01") & STX & Record("H", 70, 63, "1001", 64, "0", 65, "3") & STX &
+            Record("D", 42, 4, "1", 12, "0", 13, "Soup", 35, "5") & STX & Record("D", 42, 4, "1", 12, "1", 13, "Bread", 35, "6")))
+        Assert.Contains("End QSR.TotalCourse Result: 0", m_objServer.Messages)
     End Sub
 
     <Fact>
