@@ -190,13 +190,15 @@ Public Class cLog
         Dim szLogMessage As String = String.Empty
         Dim szLogFileName As String = String.Empty
         Dim iThreadID As Integer
+        ' One reading of the clock serves the file name and the stamp.
+        Dim dtNow As Date = DateTime.Now
 
         iThreadID = System.Threading.Thread.CurrentThread.ManagedThreadId
         ' Eight-digit year, month and day prefix, then the type name. This gives one file per day
         ' per log type.
-        szLogFileName = CStr(DateTime.Now.Year) & _
-            DateTime.Now.Month.ToString.PadLeft(2, "0"c) & _
-            DateTime.Now.Day.ToString.PadLeft(2, "0"c) & _
+        szLogFileName = CStr(dtNow.Year) & _
+            dtNow.Month.ToString.PadLeft(2, "0"c) & _
+            dtNow.Day.ToString.PadLeft(2, "0"c) & _
             GetLogFileName(eLogFile) & _
             ".Log"
 
@@ -209,11 +211,11 @@ Public Class cLog
             'It is apparent with parts of XML data (especially when pulled from websites)
             szMessage = szMessage.Replace(vbLf, "")
             szMessage = szMessage.Replace(vbCr, "")
-            szLogMessage = szLogMessage & DateTime.Now.ToShortDateString & "|"
+            szLogMessage = szLogMessage & dtNow.ToShortDateString & "|"
             szLogMessage = szLogMessage & _
-                            DateTime.Now.Hour.ToString.PadLeft(2, "0"c) & ":" & _
-                            DateTime.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & _
-                            DateTime.Now.Second.ToString.PadLeft(2, "0"c) & "|"
+                            dtNow.Hour.ToString.PadLeft(2, "0"c) & ":" & _
+                            dtNow.Minute.ToString.PadLeft(2, "0"c) & ":" & _
+                            dtNow.Second.ToString.PadLeft(2, "0"c) & "|"
             ' Fixed width of ten digits fits any Integer. For example, thread 7 becomes
             ' 0000000007.
             szLogMessage = szLogMessage & iThreadID.ToString.PadLeft(10, "0"c) & "|"

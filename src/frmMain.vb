@@ -55,12 +55,13 @@ Public Class frmMain
             ' Add date/time
             Dim lvLine As New ListViewItem()
             Dim lvSubItem As New ListViewItem.ListViewSubItem()
+            Dim dtNow As Date = Date.Now
 
-            lvLine.Text = Date.Now.ToShortDateString
+            lvLine.Text = dtNow.ToShortDateString
             lvSubItem = New ListViewItem.ListViewSubItem()
 
             ' Milliseconds are padded to four digits, so 7 ms shows as "hh:mm:ss.0007".
-            lvSubItem.Text = Date.Now.ToLongTimeString + "." + Date.Now.Millisecond.ToString.PadLeft(4, "0"c)
+            lvSubItem.Text = dtNow.ToLongTimeString + "." + dtNow.Millisecond.ToString.PadLeft(4, "0"c)
             lvLine.SubItems.Add(lvSubItem)
 
             lvSubItem = New ListViewItem.ListViewSubItem()
@@ -146,7 +147,8 @@ Public Class frmMain
                         End Try
                     Case "MAX_APP"
                         Try
-                            OnDblClickIcon()
+                            ' A visible window is maximised; a hidden one is shown as a tray click shows it.
+                            If Me.Visible Then Me.WindowState = FormWindowState.Maximized Else OnDblClickIcon()
                         Catch ex As Exception
                         End Try
                 End Select
@@ -177,8 +179,8 @@ Public Class frmMain
 
             End Try
 
-            ' Caught exit.
-            If m.Msg = WM_ENDSESSION Then
+            ' Caught exit. A WParam of 0 means the session goes on, so only a real end shuts down.
+            If m.Msg = WM_ENDSESSION AndAlso m.WParam <> IntPtr.Zero Then
                 ' Shutdown runs after the base handler has processed the message, so default
                 ' processing is not skipped. Result 1 is then returned.
                 Shutdown()
@@ -187,9 +189,8 @@ Public Class frmMain
 
             ' Caught exit.
             If m.Msg = WM_QUERYENDSESSION Then
-                ' Returning 1 to WM_QUERYENDSESSION lets the Windows session end. The server is
-                ' already stopped by then.
-                Shutdown()
+                ' Returning 1 to WM_QUERYENDSESSION lets the Windows session end. Another program
+                ' may still veto it, so the server is stopped only at WM_ENDSESSION.
                 m.Result = New IntPtr(1)
             End If
         End If
@@ -407,12 +408,13 @@ Public Class frmMain
 
     Private Sub LogEntry(ByVal lThreadID As Long, ByVal szPort As String, ByVal szMessage As String)
         Dim szLogLine As String = String.Empty
+        Dim dtNow As Date = Date.Now
 
         ' Time
-        szLogLine += Date.Now.ToShortDateString & "|"
+        szLogLine += dtNow.ToShortDateString & "|"
         ' Log fields are pipe-separated. The time is HH:mm:ss, the thread ID is zero-padded to 10
         ' digits (42 becomes "0000000042"), and the port is right-aligned to 26 characters.
-        szLogLine += Date.Now.Hour.ToString.PadLeft(2, "0"c) & ":" + Date.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & Date.Now.Second.ToString.PadLeft(2, "0"c) & "|"
+        szLogLine += dtNow.Hour.ToString.PadLeft(2, "0"c) & ":" + dtNow.Minute.ToString.PadLeft(2, "0"c) & ":" & dtNow.Second.ToString.PadLeft(2, "0"c) & "|"
         szLogLine += lThreadID.ToString.PadLeft(10, "0"c) & "|"
         szLogLine += szPort.PadLeft(26) & "|"
         szLogLine += szMessage
@@ -460,8 +462,8 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' This is used by a single tray click and by MAX_APP. It toggles visibility: a non-modal form
-    ''' is hidden, and a modal one switches between minimised and maximised.
+    ''' This is used by a single tray click and by MAX_APP on a hidden form. It toggles visibility:
+    ''' a non-modal form is hidden, and a modal one switches between minimised and maximised.
     ''' </summary>
     Private Sub OnDblClickIcon()
         If (Me.Visible) Then

@@ -32,6 +32,15 @@ Public Class FormTests
     End Sub
 
     ''' <summary>
+    ''' Hands a message to frmMain.WndProc, as Windows would, and returns the answer.
+    ''' </summary>
+    Private Shared Function WndProc(ByVal objForm As frmMain, ByVal iMsg As Integer, ByVal ptrWParam As IntPtr, ByVal ptrLParam As IntPtr) As Integer
+        Dim arrArgs() As Object = {Message.Create(objForm.Handle, iMsg, ptrWParam, ptrLParam)}
+        GetType(frmMain).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(objForm, arrArgs)
+        Return CType(arrArgs(0), Message).Result.ToInt32
+    End Function
+
+    ''' <summary>
     ''' Hands WM_COPYDATA with the payload to frmMain.WndProc, as another program's SendMessage
     ''' would, and returns the answer.
     ''' </summary>
@@ -42,9 +51,7 @@ Public Class FormTests
         Try
             Marshal.Copy(arrBytes, 0, ptrData, arrBytes.Length)
             Marshal.StructureToPtr(New COPYDATASTRUCT With {.cbData = arrBytes.Length, .lpData = ptrData}, ptrStruct, False)
-            Dim arrArgs() As Object = {Message.Create(objForm.Handle, WM_COPYDATA, IntPtr.Zero, ptrStruct)}
-            GetType(frmMain).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(objForm, arrArgs)
-            Return CType(arrArgs(0), Message).Result.ToInt32
+            Return WndProc(objForm, WM_COPYDATA, IntPtr.Zero, ptrStruct)
         Finally
             Marshal.FreeHGlobal(ptrStruct)
             Marshal.FreeHGlobal(ptrData)
@@ -63,6 +70,19 @@ Public Class FormTests
             Assert.True(objForm.Visible)
             Assert.Equal("Hide", objForm.ShowToolStripMenuItem.Text)
             Pump(Function() ListText(objForm).Contains("Out LoadThread"))
+        Finally
+            CloseForm(objForm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SessionEndThatMayBeVetoedKeepsTheServer()
+        Dim objForm As frmMain = OpenForm()
+        Try
+            objForm.ListView1.Items.Clear()
+            Assert.Equal(1, WndProc(objForm, &H11, IntPtr.Zero, IntPtr.Zero))
+            WndProc(objForm, &H16, IntPtr.Zero, IntPtr.Zero)
+            Assert.DoesNotContain("Server Stopped", ListText(objForm))
         Finally
             CloseForm(objForm)
         End Try
