@@ -215,6 +215,7 @@ Public Class QsrPosi
             ReDim ret.IdealCookTimes(MAX_COOK_TIMES - 1)
             ret.Description = String.Empty
             ret.PrinterDescription = String.Empty
+            ret.AlternateDescription = String.Empty
             ret._modifierDescription0 = String.Empty
             ret._modifierDescription1 = String.Empty
             ret._modifierDescription2 = String.Empty

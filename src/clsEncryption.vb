@@ -52,9 +52,9 @@ Public Class clsEncryption
         Catch ex As Exception
             Throw ex
         Finally
-            fsIn.Close()
+            If Not fsIn Is Nothing Then fsIn.Close()
             fsIn = Nothing
-            fsOut.Close()
+            If Not fsOut Is Nothing Then fsOut.Close()
             fsOut = Nothing
         End Try
     End Sub
@@ -107,9 +107,9 @@ Public Class clsEncryption
         Catch ex As Exception
             Throw ex
         Finally
-            fsIn.Close()
+            If Not fsIn Is Nothing Then fsIn.Close()
             fsIn = Nothing
-            fsOut.Close()
+            If Not fsOut Is Nothing Then fsOut.Close()
             fsOut = Nothing
         End Try
 
@@ -126,6 +126,7 @@ Public Class clsEncryption
         Dim csIn As New CryptoStream(fsIn, icTransf, CryptoStreamMode.Read)
         fsIn.Position = 0
         m_bytesquantity = csIn.Read(inBytes, 0, inBytes.Length)
+        LastTime = Now.Ticks
         While m_bytesquantity > 0
             fsOut.Write(inBytes, 0, m_bytesquantity)
             tickDelta = Now.Ticks - LastTime
