@@ -80,7 +80,7 @@ Public Class cCommideaUtils
     End Function
     Private Function CalcBps(ByVal TimeElapsed As Long, ByVal StartSize As Long, ByVal EndSize As Long) As Long
         Dim lngBps As Long
-        lngBps = CLng(((EndSize - StartSize) / (TimeElapsed / (10 * (1000 ^ 2)))))
+        lngBps = CLng(((EndSize - StartSize) / (TimeElapsed / TimeSpan.TicksPerSecond)))
         lngSpeedbps = lngBps
         Return lngBps
     End Function

@@ -677,7 +677,7 @@ Public Class cKVTCPSession
         If objKVTicket.PriorityOrder Then objItem.PriorityValue = 1
         'Cooking time
         If objDet.CookingTime <> 0 Then
-            objItem.IdealCookTimes = New Integer(3) {}
+            objItem.IdealCookTimes = New Integer(MAX_COOK_TIMES - 1) {}
             objItem.IdealCookTimes(0) = objDet.CookingTime
         End If
 

@@ -162,25 +162,25 @@ Public Class cQSR
     Private Function ErrorDesc(ByVal iCode As Integer) As String
         Dim szDesc As String = "Error Code: " & iCode
         Select Case iCode
-            Case 0
+            Case QsrPosi.QSRPOSI_STATUS_SUCCESS
                 'no error
                 szDesc = String.Empty
-            Case 1
+            Case QsrPosi.QSRPOSI_STATUS_NETWORKFAILURE
                 'QSR errors
                 szDesc = "QSR NETWORKFAILURE"
-            Case 2
+            Case QsrPosi.QSRPOSI_STATUS_INVALIDARGS
                 'QSR errors
                 szDesc = "QSR INVALIDARGS"
-            Case 3
+            Case QsrPosi.QSRPOSI_STATUS_TIMEOUT
                 'QSR errors
                 szDesc = "QSR TIMEOUT"
-            Case 4
+            Case QsrPosi.QSRPOSI_STATUS_UNINITIALIZED
                 'QSR errors
                 szDesc = "QSR UNINITIALIZED"
-            Case 255
+            Case QsrPosi.QSRPOSI_STATUS_NOTIMPLEMENTED
                 'QSR errors
                 szDesc = "QSR NOTIMPLEMENTED"
-            Case -1
+            Case QsrPosi.QSRPOSI_STATUS_EXCEPTION
                 'QSR errors
                 szDesc = "QSR EXCEPTION"
         End Select
@@ -518,7 +518,7 @@ Public Class cQSR
     Public Function InitNetwork(ByVal szIP As String, ByVal iPort As Int32) As cResult
         Dim objRet As New cResult
         Try
-            objRet.m_iRetCode = QsrPosi.InitializeNetwork(szIP, CUShort(iPort), 32768)
+            objRet.m_iRetCode = QsrPosi.InitializeNetwork(szIP, CUShort(iPort), QsrPosi.QSRPOSI_DEFAULT_KDS_PORT)
             If (objRet.m_iRetCode <> 0) Then
                 objRet.m_bError = True
                 objRet.m_szError = ErrorDesc(objRet.m_iRetCode)

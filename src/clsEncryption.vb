@@ -23,7 +23,7 @@ Public Class clsEncryption
 #Region "Private functions....."
     Private Function CalcBps(ByVal TimeElapsed As Long, ByVal StartSize As Long, ByVal EndSize As Long) As Long
         Dim lngBps As Long
-        lngBps = CLng(((EndSize - StartSize) / (TimeElapsed / (10 * (1000 ^ 2)))))
+        lngBps = CLng(((EndSize - StartSize) / (TimeElapsed / TimeSpan.TicksPerSecond)))
         lngSpeedbps = lngBps
         Return lngBps
     End Function
@@ -74,7 +74,7 @@ Public Class clsEncryption
         While m_bytesquantity > 0
             csOut.Write(inBytes, 0, m_bytesquantity)
             tickDelta = Now.Ticks - LastTime
-            If tickDelta > (Now.TimeOfDay.TicksPerSecond) Then
+            If tickDelta > TimeSpan.TicksPerSecond Then
                 CalcBps(tickDelta, lastDone, fsIn.Position)
                 lastDone = fsIn.Position
                 LastTime = Now.Ticks
@@ -130,7 +130,7 @@ Public Class clsEncryption
         While m_bytesquantity > 0
             fsOut.Write(inBytes, 0, m_bytesquantity)
             tickDelta = Now.Ticks - LastTime
-            If tickDelta > (10000000) Then '10000000
+            If tickDelta > TimeSpan.TicksPerSecond Then
                 CalcBps(tickDelta, lastDone, fsIn.Position)
                 lastDone = fsIn.Position
                 LastTime = Now.Ticks

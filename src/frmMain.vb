@@ -164,9 +164,9 @@ Public Class frmMain
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
-        ' &H4A is WM_COPYDATA. Other programs use it to send a short ASCII command, and it is
-        ' handled here without passing it to the base procedure.
-        If m.Msg = &H4A Then
+        ' Other programs use WM_COPYDATA to send a short ASCII command, and it is handled here
+        ' without passing it to the base procedure.
+        If m.Msg = WM_COPYDATA Then
             Try
                 HandleCopyDataMsg(m)
             Catch ex As Exception
