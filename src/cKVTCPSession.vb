@@ -103,7 +103,6 @@ Public Class cKVTCPSession
                         Exit For
                     End If
                 Next
-                Dim szCRC As String = String.Empty
                 If lEtx <> -1 Then
                     m_szData = Encoding.Default.GetString(m_arrBytes, 0, lEtx)
                 End If

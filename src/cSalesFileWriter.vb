@@ -101,7 +101,6 @@ Public Class cSalesFileWriter
 
         ' Write Line To File
         Dim bReturn As Boolean = False
-        Dim ascii As Encoding
         Dim arrToAdd() As Byte
 
 
@@ -131,14 +130,13 @@ Public Class cSalesFileWriter
             End If
 
             '==========
-            ascii = Encoding.ASCII
 
             ' vbNewLine is CR LF. Without the flag, lines are joined with no separator.
             ' Encoding.ASCII turns non-ASCII characters into "?".
             If IncludeCRLFInByteStream Then
-                arrToAdd = ascii.GetBytes(szLine & vbNewLine)
+                arrToAdd = Encoding.ASCII.GetBytes(szLine & vbNewLine)
             Else
-                arrToAdd = ascii.GetBytes(szLine)
+                arrToAdd = Encoding.ASCII.GetBytes(szLine)
             End If
 
             ' Only a line that reached the file goes into the byte copy.

@@ -71,8 +71,7 @@ Public Class cSendMessage
             cds.lpData = ptrMsg
 
             ''use SendMessage interop to pass the message
-            Dim Sendret As Integer = SendMessage(hwnd, cSendMessage.WM_COPYDATA, 0, cds)
-            SendMessageResult.iResult = Sendret
+            SendMessageResult.iResult = SendMessage(hwnd, cSendMessage.WM_COPYDATA, 0, cds)
 
             'free the allocated memory in the unmanaged memory
             System.Runtime.InteropServices.Marshal.FreeCoTaskMem(ptrMsg)

@@ -58,7 +58,6 @@ Public Class frmMain
             Dim dtNow As Date = Date.Now
 
             lvLine.Text = dtNow.ToShortDateString
-            lvSubItem = New ListViewItem.ListViewSubItem()
 
             ' Milliseconds are padded to four digits, so 7 ms shows as "hh:mm:ss.0007".
             lvSubItem.Text = dtNow.ToLongTimeString + "." + dtNow.Millisecond.ToString.PadLeft(4, "0"c)
@@ -254,7 +253,7 @@ Public Class frmMain
 
     Private Sub LoadThread()
         Dim bStartServer As Boolean = False
-        DoStatus(0, CStr(0), "App Path = " & m_szAppPath)
+        DoStatus(0, "0", "App Path = " & m_szAppPath)
 
         ' Start up server.
         m_objTCPServer = New cKVTCPServer
@@ -265,7 +264,7 @@ Public Class frmMain
                 bStartServer = m_objTCPServer.StartServer(14000, m_szAppPath, m_objQSR)
             End If
         Catch ex As Exception
-            DoStatus(0, CStr(0), "StartServer Exception: " & ex.Message)
+            DoStatus(0, "0", "StartServer Exception: " & ex.Message)
         End Try
 
         If bStartServer Then
@@ -277,7 +276,7 @@ Public Class frmMain
         ' OnConnect switches it on.
         SafeSetIcon(m_objCommsOffIcon)
 
-        DoStatus(0, CStr(0), "Out LoadThread")
+        DoStatus(0, "0", "Out LoadThread")
     End Sub
 
     Private Sub InitProc()
@@ -287,7 +286,7 @@ Public Class frmMain
         ' The app path is joined to the file name with no separator added.
         Dim szConfigFile As String = m_szAppPath + "IPConfig.txt"
         If (cUtilities.FileExists(szConfigFile)) Then
-            DoStatus(0, CStr(0), "Load Config " & szConfigFile)
+            DoStatus(0, "0", "Load Config " & szConfigFile)
             Dim srReader As System.IO.StreamReader = cUtilities.OpenFileStreamReader(szConfigFile)
             Dim szText As String = String.Empty
             If Not (srReader Is Nothing) Then
@@ -295,8 +294,7 @@ Public Class frmMain
                     szText = srReader.ReadLine
                     If (szText IsNot Nothing) Then
                         If szText.Length > 0 Then
-                            Dim separators() As Char = {"="c}
-                            Dim tokens() As String = szText.Split(separators)
+                            Dim tokens() As String = szText.Split("="c)
                             ' Only lines with exactly one "=" are used, so a value that contains
                             ' "=" is ignored. Keys match case-insensitively, but spaces are not
                             ' trimmed, so "IP = x" matches no key. A later line overrides an
@@ -308,11 +306,11 @@ Public Class frmMain
                                     If szKey IsNot Nothing Then
                                         Select Case szKey.ToUpper
                                             Case "IP"
-                                                szMyIP = tokens(1)
+                                                szMyIP = szValue
                                             Case "PORT"
-                                                nPort = cUtilities.StringToInt(tokens(1))
+                                                nPort = cUtilities.StringToInt(szValue)
                                             Case "TIMEOUT"
-                                                nTimeOut = cUtilities.StringToInt(tokens(1))
+                                                nTimeOut = cUtilities.StringToInt(szValue)
                                         End Select
                                     End If
                                 End If
@@ -334,17 +332,17 @@ Public Class frmMain
                 m_objQSR.TimeOut = nTimeOut
                 Dim objInitResult As cQSR.cResult = m_objQSR.InitNetwork(szMyIP, nPort)
                 If Not objInitResult.m_bError Then
-                    DoStatus(0, CStr(0), "Init Network Return Code: " & objInitResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " TimeOut = " & nTimeOut)
+                    DoStatus(0, "0", "Init Network Return Code: " & objInitResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " TimeOut = " & nTimeOut)
                     Thread.Sleep(500)
                     Dim objPingResult As cQSR.cResult = m_objQSR.PingServer()
 
                     If Not objPingResult.m_bError Then
-                        DoStatus(0, CStr(0), "Ping Return Code: " & objPingResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " TimeOut = " & nTimeOut)
+                        DoStatus(0, "0", "Ping Return Code: " & objPingResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " TimeOut = " & nTimeOut)
                     Else
-                        DoStatus(0, CStr(0), "Ping Return Code: " & objPingResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " Error = " & objPingResult.m_szError & " TimeOut = " & nTimeOut)
+                        DoStatus(0, "0", "Ping Return Code: " & objPingResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " Error = " & objPingResult.m_szError & " TimeOut = " & nTimeOut)
                     End If
                 Else
-                    DoStatus(0, CStr(0), "Init Network Return Code: " & objInitResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " Error: " & objInitResult.m_szError)
+                    DoStatus(0, "0", "Init Network Return Code: " & objInitResult.m_iRetCode & " ThisIP = " & szMyIP & " Port = " & nPort & " Error: " & objInitResult.m_szError)
                 End If
             End If
         End If
