@@ -419,7 +419,7 @@ Public Class cJSONDecoderEx
                     iOffset = iStartPos + 1
                     iRecNo += 1
 
-                    Dim cc As Char = m_szJSONString.Chars(iStartPos + szField.Length)
+                    Dim cFirst As Char = m_szJSONString.Chars(iStartPos + szField.Length)
 
                     ' Start at end of the field name + 1
                     iStartPos += szField.Length
@@ -436,32 +436,32 @@ Public Class cJSONDecoderEx
                     End If
 
                     iEndPos = -1
-                    Dim bDollarFound As Boolean
+                    Dim bStringClosed As Boolean
                     Dim bEscaped As Boolean = False
                     ' For a string value, terminators are ignored until the closing quote, so
                     ' commas and braces inside the text are kept; a quote escaped with '\' does
                     ' not close it. An unquoted value ends at the first ',' or '}'.
-                    If cc = Chr(34) Then
-                        bDollarFound = False
+                    If cFirst = Chr(34) Then
+                        bStringClosed = False
                     Else
-                        bDollarFound = True
+                        bStringClosed = True
                     End If
 
                     For iLen = iStartPos To m_szJSONString.Length
                         ' Detect an open string and ignore , inside value
                         If m_szJSONString.Chars(iLen) = Chr(34) AndAlso Not bEscaped Then
-                            bDollarFound = True
+                            bStringClosed = True
                         End If
                         bEscaped = (m_szJSONString.Chars(iLen) = "\" AndAlso Not bEscaped)
                         If m_szJSONString.Chars(iLen) = "," Then
-                            If bDollarFound = True Then
+                            If bStringClosed = True Then
                                 iEndPos = iLen
                                 Exit For
                             End If
                         End If
                         ' Detect an open object and ignore } inside value
                         If m_szJSONString.Chars(iLen) = "}" Then
-                            If bDollarFound = True Then
+                            If bStringClosed = True Then
                                 iEndPos = iLen
                                 Exit For
                             End If

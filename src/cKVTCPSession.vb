@@ -280,10 +280,10 @@ Public Class cKVTCPSession
                 Else
                     '=[Service command loop]=
                     Dim szError As String = String.Empty
-                    Dim szRequestType As String = String.Empty
+                    Dim szQSRIP As String = String.Empty
                     Dim szSource As String = String.Empty
                     Dim szVersion As String = String.Empty
-                    Dim lEcrNo As Integer = 0
+                    Dim lQSRPort As Integer = 0
                     Dim arrPackets As New ArrayList
                     Dim szReplyErr As String = String.Empty
                     Dim lTimeOutSecs As Integer = 0
@@ -298,16 +298,16 @@ Public Class cKVTCPSession
                         For n As Integer = 0 To arrParts.Length - 1
                             Select Case n
                                 Case 0 : szSource = cUtilities.StringToString(arrParts(n))
-                                Case 1 : szRequestType = cUtilities.StringToString(arrParts(n))
+                                Case 1 : szQSRIP = cUtilities.StringToString(arrParts(n))
                                 Case 2 : szVersion = cUtilities.StringToString(arrParts(n)) 'We ignore the version for now
-                                Case 3 : lEcrNo = cUtilities.StringToInt(arrParts(n))
+                                Case 3 : lQSRPort = cUtilities.StringToInt(arrParts(n))
                                 Case 4 : lTimeOutSecs = cUtilities.StringToInt(arrParts(n))
                                 Case 5 : szQsrServerIP = cUtilities.StringToString(arrParts(n))
                             End Select
                         Next
 
                         'Init
-                        szReplyErr = Init(szRequestType, szQsrServerIP, lEcrNo, lTimeOutSecs, False).m_szError
+                        szReplyErr = Init(szQSRIP, szQsrServerIP, lQSRPort, lTimeOutSecs, False).m_szError
 
                         If szReplyErr.Length = 0 Then
 

@@ -83,7 +83,7 @@ Public Class cKVTicket
    Private m_objCookingStartDate As New cDateClass
    Private m_objWebOrderTimeFrom As New cDateClass
    Private m_objWebOrderTimeTo As New cDateClass
-   Private m_dtBusDate As New cDateClass
+   Private m_objBusDate As New cDateClass
    Private m_iPagerNo As Integer
    Private m_iTrackNumber As Integer
    Private m_eWebOrderType As eNumWebOrderType
@@ -296,17 +296,17 @@ Public Class cKVTicket
    ''' </summary>
    Public ReadOnly Property Training () As Boolean
       Get
-         Dim lRetVal As Boolean
+         Dim bRetVal As Boolean
 
          Select Case (m_eSaleType)
             Case eSalesType.eTraining, eSalesType.eEngineer
-               lRetVal = True
+               bRetVal = True
             Case Else
-               lRetVal = False
+               bRetVal = False
 
          End Select
 
-         Return lRetVal
+         Return bRetVal
 
       End Get
    End Property
@@ -630,11 +630,11 @@ Public Class cKVTicket
                      ' instead.
                      m_eWebOrderType = cUtilities.StringToInt(arrBits(iItem))
                   Case 57
-                     m_dtBusDate.Day = cUtilities.StringToInt(arrBits(iItem))
+                     m_objBusDate.Day = cUtilities.StringToInt(arrBits(iItem))
                   Case 58
-                     m_dtBusDate.Month = cUtilities.StringToInt(arrBits(iItem))
+                     m_objBusDate.Month = cUtilities.StringToInt(arrBits(iItem))
                   Case 59
-                     m_dtBusDate.Year = cUtilities.StringToInt(arrBits(iItem))
+                     m_objBusDate.Year = cUtilities.StringToInt(arrBits(iItem))
                   Case 60
                      m_iTrackNumber = cUtilities.StringToInt(arrBits(iItem))
                   Case 61
@@ -756,7 +756,7 @@ Public Class cKVTicket
       Private m_iQtySubPos As Integer  'For "5 x @" lines.. the qty sub pos if defined at the client
       Private m_eStatusOn As Integer
       Private m_objStatusStartTime As New cDateClass
-      Private m_dtDateTimeSold As New cDateClass
+      Private m_objDateTimeSold As New cDateClass
       Private m_lFlags1 As Integer
       Private m_lOffset As Long
       Private m_lLinkedLineNo As Long       ' For modifiers applied to an item as it is sold
@@ -982,17 +982,17 @@ Public Class cKVTicket
                         Case 18
                            ' The sold date and time are built one part at a time from positions 18
                            ' to 23.
-                           m_dtDateTimeSold.Day = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Day = cUtilities.StringToInt(szValue)
                         Case 19
-                           m_dtDateTimeSold.Month = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Month = cUtilities.StringToInt(szValue)
                         Case 20
-                           m_dtDateTimeSold.Year = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Year = cUtilities.StringToInt(szValue)
                         Case 21
-                           m_dtDateTimeSold.Hour = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Hour = cUtilities.StringToInt(szValue)
                         Case 22
-                           m_dtDateTimeSold.Minute = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Minute = cUtilities.StringToInt(szValue)
                         Case 23
-                           m_dtDateTimeSold.Second = cUtilities.StringToInt(szValue)
+                           m_objDateTimeSold.Second = cUtilities.StringToInt(szValue)
 
                         Case 24
                            m_iSeatNo = cUtilities.StringToInt(szValue)

@@ -76,19 +76,19 @@ Public Class cSalesFileWriter
     ''' </summary>
     Private Sub AddToArray(ByVal arrToAdd() As Byte, ByRef arrMain() As Byte)
 
-        Dim lngMainUpper As Long
+        Dim lngMainLength As Long
 
         If arrToAdd IsNot Nothing Then
 
             If arrMain IsNot Nothing Then
-                lngMainUpper = arrMain.Length
-                ReDim Preserve arrMain(lngMainUpper + arrToAdd.Length - 1)
+                lngMainLength = arrMain.Length
+                ReDim Preserve arrMain(lngMainLength + arrToAdd.Length - 1)
             Else
                 ReDim arrMain(arrToAdd.Length - 1)
             End If
 
             ' Copy new bytes onto the end of the array
-            Array.Copy(arrToAdd, 0, arrMain, lngMainUpper, arrToAdd.Length)
+            Array.Copy(arrToAdd, 0, arrMain, lngMainLength, arrToAdd.Length)
 
         End If
     End Sub
@@ -157,7 +157,7 @@ Public Class cSalesFileWriter
     Public Function OpenFile() As Boolean
 
         Dim bReturn As Boolean
-        Dim iSubDir As Integer
+        Dim iTry As Integer
         Dim szDir As String = String.Empty
 
         ' Called to try and open a file
@@ -206,7 +206,7 @@ Public Class cSalesFileWriter
 
 
         ' Generate Unique File Name
-        iSubDir = 1
+        iTry = 1
         Do
 
             m_szFileName = String.Empty
@@ -237,9 +237,9 @@ Public Class cSalesFileWriter
 
             Threading.Thread.Sleep(200)
 
-            iSubDir += 1
+            iTry += 1
 
-        Loop Until iSubDir > 10
+        Loop Until iTry > 10
 
         If bReturn = False Then
             cLog.Log(m_szAppPath, cLog.eLogType.eValvoNia, "Failed To Open File: " & m_szFileNameNoExt)

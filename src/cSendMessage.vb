@@ -144,7 +144,7 @@ Public Class cSendMessage
         Dim WindowTitle As String = ""
         Dim ProcessName As String = String.Empty
         Dim bWindowOpen As Boolean = False
-        Dim ptOpenCount As Integer = 0
+        Dim iOpenCount As Integer = 0
         Select Case Application
             Case eApplication.PosLinkAPP
                 WindowTitle = "Epos Application"
@@ -189,7 +189,7 @@ Public Class cSendMessage
                     ' This is a substring match on the lowercased name, so "poslink" also counts
                     ' "poslinkkv" processes.
                     If ProcessN.ToLower.Contains(ProcessName) Then
-                        ptOpenCount += 1
+                        iOpenCount += 1
                     End If
                 End If
                 ' Each Process from GetProcesses is disposed here, whether or not it matched.
@@ -198,7 +198,7 @@ Public Class cSendMessage
 
             ' For example, iInstanceCount 2 needs at least two matching processes. With zero or
             ' less this is always true.
-            If ptOpenCount >= iInstanceCount Then bWindowOpen = True
+            If iOpenCount >= iInstanceCount Then bWindowOpen = True
         End If
 
 

@@ -31,20 +31,20 @@ Public Class clsCompareFileInfo
         ' Builds a fixed-width yyyyMMddHHmmssfff key from local time, so digit order equals time
         ' order. For example, 9:05:04.042 ends in "090504042". Writes within the same millisecond
         ' compare equal.
-        Dim szTypeX As String = fileInfoX.LastWriteTime.Year & fileInfoX.LastWriteTime.Month.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Day.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Hour.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Minute.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Second.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Millisecond.ToString.PadLeft(3, "0")
-        Dim szTypeY As String = fileInfoY.LastWriteTime.Year & fileInfoY.LastWriteTime.Month.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Day.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Hour.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Minute.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Second.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Millisecond.ToString.PadLeft(3, "0")
+        Dim szTimeX As String = fileInfoX.LastWriteTime.Year & fileInfoX.LastWriteTime.Month.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Day.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Hour.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Minute.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Second.ToString.PadLeft(2, "0") & fileInfoX.LastWriteTime.Millisecond.ToString.PadLeft(3, "0")
+        Dim szTimeY As String = fileInfoY.LastWriteTime.Year & fileInfoY.LastWriteTime.Month.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Day.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Hour.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Minute.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Second.ToString.PadLeft(2, "0") & fileInfoY.LastWriteTime.Millisecond.ToString.PadLeft(3, "0")
 
         Select Case m_eSortOrder
             Case eSortOrder.eOldestFirst
                 Try
-                    Return String.Compare(szTypeX, szTypeY)
+                    Return String.Compare(szTimeX, szTimeY)
                 Catch ex As System.Exception
                     Return 0
                 End Try
             Case eSortOrder.eLatestFirst
                 Try
                     ' The arguments are swapped so the newest file comes first.
-                    Return String.Compare(szTypeY, szTypeX)
+                    Return String.Compare(szTimeY, szTimeX)
                 Catch ex As System.Exception
                     Return 0
                 End Try

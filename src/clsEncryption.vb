@@ -60,7 +60,7 @@ Public Class clsEncryption
     End Sub
     Public Sub EncryptStream(ByVal fsIn As Stream, ByRef fsOut As Stream)
         Dim lastpercent As Integer = 0
-        Dim m_bytesquantity As Integer = 0
+        Dim iBytesRead As Integer = 0
         Dim lastDone As Long = 0
         Dim LastTime As Long = 0
         Dim tickDelta As Long = 0
@@ -69,10 +69,10 @@ Public Class clsEncryption
 
         Dim inBytes(2 ^ 11) As Byte
         fsIn.Position = 0
-        m_bytesquantity = fsIn.Read(inBytes, 0, inBytes.Length)
+        iBytesRead = fsIn.Read(inBytes, 0, inBytes.Length)
         LastTime = Now.Ticks
-        While m_bytesquantity > 0
-            csOut.Write(inBytes, 0, m_bytesquantity)
+        While iBytesRead > 0
+            csOut.Write(inBytes, 0, iBytesRead)
             tickDelta = Now.Ticks - LastTime
             If tickDelta > TimeSpan.TicksPerSecond Then
                 CalcBps(tickDelta, lastDone, fsIn.Position)
@@ -83,7 +83,7 @@ Public Class clsEncryption
             If lastpercent <> intPercent Then
                 lastpercent = intPercent
             End If
-            m_bytesquantity = fsIn.Read(inBytes, 0, inBytes.Length)
+            iBytesRead = fsIn.Read(inBytes, 0, inBytes.Length)
         End While
         csOut.FlushFinalBlock()
         fsOut.Position = 0
@@ -117,7 +117,7 @@ Public Class clsEncryption
     End Sub
     Public Sub DecryptStream(ByVal fsIn As Stream, ByRef fsOut As Stream)
         Dim lastpercent As Integer = 0
-        Dim m_bytesquantity As Integer = 0
+        Dim iBytesRead As Integer = 0
         Dim lastDone As Long = 0
         Dim LastTime As Long = 0
         Dim tickDelta As Long = 0
@@ -125,10 +125,10 @@ Public Class clsEncryption
         Dim inBytes(2 ^ 11) As Byte
         Dim csIn As New CryptoStream(fsIn, icTransf, CryptoStreamMode.Read)
         fsIn.Position = 0
-        m_bytesquantity = csIn.Read(inBytes, 0, inBytes.Length)
+        iBytesRead = csIn.Read(inBytes, 0, inBytes.Length)
         LastTime = Now.Ticks
-        While m_bytesquantity > 0
-            fsOut.Write(inBytes, 0, m_bytesquantity)
+        While iBytesRead > 0
+            fsOut.Write(inBytes, 0, iBytesRead)
             tickDelta = Now.Ticks - LastTime
             If tickDelta > TimeSpan.TicksPerSecond Then
                 CalcBps(tickDelta, lastDone, fsIn.Position)
@@ -139,7 +139,7 @@ Public Class clsEncryption
             If lastpercent <> intPercent Then
                 lastpercent = intPercent
             End If
-            m_bytesquantity = csIn.Read(inBytes, 0, inBytes.Length)
+            iBytesRead = csIn.Read(inBytes, 0, inBytes.Length)
         End While
         fsOut.Position = 0
         fsIn.Position = 0
